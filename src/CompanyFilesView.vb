@@ -6,13 +6,13 @@ Imports MYOB.AccountRight.SDK.Services
 
 Public Class CompanyFilesView
 
-    Public mpSettings As vellaLix.MPPresenter.MPSettings
+    Public mpSettings As myPractice.MPPresenter.MPSettings
     Public configMyob As IApiConfiguration
     Public companyFile As CompanyFile
 
     Public Delegate Sub SetDataSourceCallback(companyFiles As CompanyFile())
 
-    Public Sub New(MPS As vellaLix.MPPresenter.MPSettings)
+    Public Sub New(MPS As myPractice.MPPresenter.MPSettings)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -43,7 +43,7 @@ Public Class CompanyFilesView
 
     Private Sub OnComplete(statusCode As HttpStatusCode, companyFiles As CompanyFile())
         ' The SDK calls back off the form's thread, so Invoke moves the grid update onto it.
-        Invoke(New SetDataSourceCallback(AddressOf SetDataSource), companyFiles)
+        Invoke(New SetDataSourceCallback(AddressOf SetDataSource), New Object() {companyFiles})
     End Sub
 
     Private Sub OnError(uri As Uri, ex As Exception)

@@ -21,6 +21,9 @@ Module Program
         Dim job = If(args.Length > 0, args(0), "")
         If job = "choose" Then
             Dim dialog As New CompanyFilesView(MYOBAPI.mpSettings)
+            ' Mono raises Load while it makes a visible window, before the form knows its thread;
+            ' the handle is made first so that the file list's Invoke reaches the dialog's thread.
+            Dim handle = dialog.Handle
             If dialog.ShowDialog() = DialogResult.OK Then
                 With MYOBAPI.mpSettings
                     Console.WriteLine($"File: {.MYOBFileID} {.MYOBFileName}{vbCrLf}Server: {.MYOBUri}{vbCrLf}Username: {.MYOBUsername}")

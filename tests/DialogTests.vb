@@ -9,6 +9,8 @@ Public Class DialogTests
     Private Shared Function OpenDialog(world As World, settings As MPSettings) As CompanyFilesView
         MYOBAPI.mpSettings = settings
         Dim dialog As New CompanyFilesView(settings)
+        ' As in the example: under Mono the handle is made before Load, so that Invoke works.
+        Dim handle = dialog.Handle
         dialog.Show()
         Dim grid As GridControl = dialog.Controls("dgvCompanyFiles")
         Dim waited = Stopwatch.StartNew()

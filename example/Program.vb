@@ -15,6 +15,7 @@ Module Program
         Dim connectionString = If(Environment.GetEnvironmentVariable("BACKEND_DB"), "Server=localhost;Database=backend;User ID=backend;Password=backend")
         XpoDefault.DataLayer = New SimpleDataLayer(New MySqlConnection(connectionString))
         MYOBAPI.mpSettings = New MPSettings
+        MYOBAPI.mpSettings.LoadSettings()
         MYOBAPI.MYOBNotificationDelegate = AddressOf Console.WriteLine
         MYOBAPI.AppLoggedInUser = New XPCollection(Of Users)(New UnitOfWork(XpoDefault.DataLayer)).FirstOrDefault()
 

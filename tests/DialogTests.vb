@@ -5,7 +5,7 @@ Imports TELRETOR
 
 Public Class DialogTests
 
-    ''' <summary>Shows the dialog and waits until its grid lists the server's files.</summary>
+    ''' <summary>Shows the dialog and waits until its grid lists the server's files or it cancels.</summary>
     Private Shared Function OpenDialog(world As World, settings As MPSettings) As CompanyFilesView
         MYOBAPI.mpSettings = settings
         Dim dialog As New CompanyFilesView(settings)
@@ -14,7 +14,7 @@ Public Class DialogTests
         dialog.Show()
         Dim grid As GridControl = dialog.Controls("dgvCompanyFiles")
         Dim waited = Stopwatch.StartNew()
-        While grid.DataSource Is Nothing AndAlso waited.Elapsed.TotalSeconds < 20
+        While grid.DataSource Is Nothing AndAlso dialog.DialogResult = DialogResult.None AndAlso waited.Elapsed.TotalSeconds < 20
             Application.DoEvents()
         End While
         Return dialog
@@ -59,6 +59,23 @@ Public Class DialogTests
                          {saved.MYOBFileID, saved.MYOBFileName, saved.MYOBUsername, saved.MYOBPassword, saved.MYOBUri})
             Assert.True(MYOBAPI.ConnectToMYOB())
             Assert.Equal("Second Practice", MYOBAPI._companyFile.Name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADialogWhoseServerDoesNotAnswerShowsTheErrorAndCancels()
+        Using world As New World
+            world.Server.Stop()
+            Dim dialog = OpenDialog(world, New MPSettings With {.MYOBUri = world.Server.BaseAddress})
+            Dim waited = Stopwatch.StartNew()
+            Dim shown As Form = Nothing
+            While shown Is Nothing AndAlso waited.Elapsed.TotalSeconds < 20
+                Application.DoEvents()
+                shown = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f IsNot dialog)
+            End While
+            Assert.Equal(DialogResult.Cancel, dialog.DialogResult)
+            Assert.NotNull(shown)
+            shown.Invoke(New MethodInvoker(AddressOf shown.Close))
         End Using
     End Sub
 

@@ -20,6 +20,12 @@ Public Class ItemTests
             Dim nurse = items.Single(Function(i) i("Number") = "NURSE")
             Assert.Equal({"FRE", "False", "False"}, {nurse("SellingDetails")("TaxCode")("Code"), nurse("SellingDetails")("IsTaxInclusive"), nurse("IsActive")}.Select(Function(v) v.ToString()))
             Assert.Equal(consult("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM Items WHERE AccountingItemCode = 'CONSULT'").ToString())
+
+            World.Exec("UPDATE Items SET ItemSellPrice = 65 WHERE AccountingItemCode = 'CONSULT'")
+            Assert.True(world.Connect())
+            MYOBAPI.ExportItems(MYOBAPI.GetItems().DefaultView, True)
+            Dim updated = world.Records("Inventory/Item").Single(Function(i) i("Number") = "CONSULT")
+            Assert.Equal({consult("UID").ToString(), "65"}, {updated("UID").ToString(), updated("SellingDetails")("BaseSellingPrice").ToString()})
         End Using
     End Sub
 

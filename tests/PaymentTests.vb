@@ -32,6 +32,8 @@ Public Class PaymentTests
             Assert.Equal({invoice("UID").ToString(), "I-101", "99"}, {payment("Invoices")(0)("UID").ToString(), payment("Invoices")(0)("Number").ToString(), payment("Invoices")(0)("AmountApplied").ToString()})
             Assert.Equal(payment("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger WHERE GLID = 201").ToString())
             Assert.Equal(payment("Invoices")(0)("RowID").ToString(), World.Scalar("SELECT GeneralLedgerPaymentMYOBRowID FROM GeneralLedgerPayment").ToString())
+            Assert.Equal("", Export(world))
+            Assert.Equal(payment("UID").ToString(), world.Records("Sale/CustomerPayment").Single()("UID").ToString())
 
             World.Exec("UPDATE GeneralLedgerPayment SET AmountPaid = 50")
             Assert.Equal("", Export(world))
@@ -71,6 +73,9 @@ Public Class PaymentTests
             Dim invoice = world.Records("Sale/Invoice/Service").Single()
             Assert.Equal({"P-203", "-80", "Credit service"}, {invoice("Number"), invoice("TotalAmount"), invoice("Lines")(0)("Description")}.Select(Function(v) v.ToString()))
             Assert.Equal(invoice("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger WHERE GLID = 203").ToString())
+            Assert.True(world.Connect())
+            Assert.Equal("", Export(world))
+            Assert.Equal(invoice("UID").ToString(), world.Records("Sale/Invoice/Service").Single()("UID").ToString())
         End Using
     End Sub
 

@@ -521,6 +521,8 @@ Public Class MYOBAPI
                 If invoiceMYOBId IsNot Nothing Then
                     mpGeneralLedger.MYOBGUID = New Guid(invoiceMYOBId.Substring(invoiceMYOBId.LastIndexOf("/") + 1))
                     myobInvoice.UID = mpGeneralLedger.MYOBGUID
+                    ' Fetched again for the RowIDs the file gave the lines.
+                    myobInvoice = _itemInvoiceService.[Get](_companyFile, mpGeneralLedger.MYOBGUID, credentials:=_credentials)
 
                     For i As Integer = 0 To myobInvoice.Lines.Count - 1
                         If mpGeneralLedger.InvoicesItems(i).InvoiceItemMYOBRowID <> myobInvoice.Lines(i).RowID Then

@@ -30,6 +30,7 @@ Public Class SalesTests
             Assert.Equal(employee("UID").ToString(), invoice("Salesperson")("UID").ToString())
             Assert.NotNull(employee("EmployeePaymentDetails"))
             Assert.Equal(invoice("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger WHERE GLID = 101").ToString())
+            Assert.Equal(line("RowID").ToString(), World.Scalar("SELECT InvoiceItemMYOBRowID FROM InvoicesItems").ToString())
             Assert.Contains("The invoice has been exported to MYOB", World.Scalar("SELECT GLHistory FROM GeneralLedger WHERE GLID = 101"))
         End Using
     End Sub

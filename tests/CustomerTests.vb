@@ -51,4 +51,15 @@ Public Class CustomerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ACustomerOnALaterPageOfTheFileIsLinkedNotSentAgain()
+        Using world As New World(filed:=1000)
+            Assert.True(world.Connect())
+            Assert.Equal("", MYOBAPI.ExportCustomers(MYOBAPI.GetCustomers().DefaultView, False))
+            Dim jo = world.Records("Contact/Customer?$top=5&$skip=1000")
+            Assert.Equal({"C001", "C00200000000000"}, jo.Select(Function(c) c("DisplayID").ToString()))
+            Assert.Equal(jo(0)("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM Client WHERE FriendlyClientID = 'C001'").ToString())
+        End Using
+    End Sub
+
 End Class

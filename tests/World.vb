@@ -29,7 +29,8 @@ Public Class World
         Return New Guid($"00000000-0000-0000-0000-{n:000000000000}")
     End Function
 
-    Public Sub New()
+    ''' <summary>With filed, the Practice file already holds that many customers and then Jo's.</summary>
+    Public Sub New(Optional filed As Integer = 0)
         Using connection As New MySqlConnection(Database.Replace("Database=backend_test", ""))
             connection.Open()
             Using command As New MySqlCommand("DROP DATABASE IF EXISTS backend_test; CREATE DATABASE backend_test; USE backend_test; " &
@@ -55,7 +56,12 @@ Public Class World
              "(@1, 'NURSE', 'Nurse visit', '', @3, @5, 20, 0, 0, NULL), (@2, 'XRAY', 'X-ray', '', @6, @4, 80, 1, 1, NULL), " &
              "(@7, '', 'Uncoded', '', @3, @4, 1, 1, 1, NULL)", G(40), G(41), G(42), G(3), G(1), G(2), G(4), G(43))
 
-        Dim files = New JArray(CompanyFile(PracticeId, "Practice", "2014.1", "2026-08-01T00:00:00", "GST", "FRE"),
+        Dim practice = CompanyFile(PracticeId, "Practice", "2014.1", "2026-08-01T00:00:00", "GST", "FRE")
+        If filed > 0 Then
+            practice("Records")("Contact/Customer") = JArray.FromObject(Enumerable.Range(1, filed).Select(Function(n) New With {.DisplayID = $"F{n}", .LastName = $"Filed {n}"}).
+                Append(New With {.DisplayID = "C001", .LastName = "Bloggs"}))
+        End If
+        Dim files = New JArray(practice,
                                CompanyFile(SecondId, "Second Practice", "2016.1", Nothing, "FRE"),
                                CompanyFile(G(9003), "Clearwater Pty Ltd", "2015.1", Nothing),
                                CompanyFile(G(9004), "Old Practice", "2013.2", Nothing))

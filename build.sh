@@ -1,10 +1,11 @@
 #!/bin/bash
-# Installs what is missing (Debian's mono-complete, xvfb, mariadb-server), starts MariaDB when it
-# is not running, gives the tests their database user, builds everything and runs the tests.
+# Installs what is missing (Debian's mono-complete, xvfb with xauth, mariadb-server), starts
+# MariaDB when it is not running, gives the tests their database user, builds everything and
+# runs the tests.
 set -eo pipefail
 cd "$(dirname "$0")"
 missing=""
-for package in mono-complete xvfb mariadb-server; do
+for package in mono-complete xvfb xauth mariadb-server; do
     dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
 done
 if [ -n "$missing" ]; then

@@ -59,11 +59,6 @@ Namespace MYOB.AccountRight.SDK
         WarningsAsErrors
     End Enum
 
-    ''' <summary>Makes the web requests a service sends; Nothing means WebRequest.Create.</summary>
-    Public Interface IWebRequestFactory
-        Function Create(uri As Uri) As WebRequest
-    End Interface
-
     ''' <summary>
     ''' A request that failed. StatusCode is what the server answered (0 when nothing answered);
     ''' InnerException is the WebException when nothing answered.

@@ -17,19 +17,17 @@ Namespace MYOB.AccountRight.SDK.Services
     ''' Sends requests: the company-file credentials go in "x-companyfile-credentials" as
     ''' Base64("username:password"), and in cloud mode the key service's access token as a Bearer
     ''' token. A 400 carrying "Errors" throws ApiValidationException, any other failure
-    ''' ApiCommunicationException.
+    ''' ApiCommunicationException. webFactory is taken as the callers pass it (Nothing) and not used.
     ''' </summary>
     Public MustInherit Class ServiceBase
         Private Shared ReadOnly JsonSettings As New JsonSerializerSettings With {
             .NullValueHandling = NullValueHandling.Ignore,
             .Converters = New List(Of JsonConverter) From {New StringEnumConverter()}}
 
-        Private ReadOnly _webFactory As IWebRequestFactory
         Private ReadOnly _keyService As OAuthKeyService
 
-        Protected Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Protected Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             Me.Configuration = configuration
-            _webFactory = webFactory
             _keyService = keyService
         End Sub
 
@@ -37,7 +35,7 @@ Namespace MYOB.AccountRight.SDK.Services
 
         Protected Function Send(method As String, address As Uri, credentials As ICompanyFileCredentials, Optional body As Object = Nothing) As (Status As HttpStatusCode, Location As String, Body As String)
             Try
-                Dim request As WebRequest = If(_webFactory IsNot Nothing, _webFactory.Create(address), WebRequest.Create(address))
+                Dim request = WebRequest.Create(address)
                 request.Method = method
                 If credentials IsNot Nothing Then
                     request.Headers("x-companyfile-credentials") = Convert.ToBase64String(Encoding.UTF8.GetBytes(credentials.Username & ":" & credentials.Password))
@@ -101,7 +99,7 @@ Namespace MYOB.AccountRight.SDK.Services
             MyBase.New(configuration, Nothing, Nothing)
         End Sub
 
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService)
         End Sub
 
@@ -141,7 +139,7 @@ Namespace MYOB.AccountRight.SDK.Services
 
         Private ReadOnly _route As String
 
-        Protected Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService, route As String)
+        Protected Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService, route As String)
             MyBase.New(configuration, webFactory, keyService)
             _route = route
         End Sub
@@ -181,21 +179,21 @@ Namespace MYOB.AccountRight.SDK.Services.Contact
 
     Public Class CustomerService
         Inherits RecordService(Of Customer)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Contact/Customer")
         End Sub
     End Class
 
     Public Class EmployeeService
         Inherits RecordService(Of Employee)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Contact/Employee")
         End Sub
     End Class
 
     Public Class EmployeePaymentDetailsService
         Inherits RecordService(Of EmployeePaymentDetails)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Contact/EmployeePaymentDetails")
         End Sub
     End Class
@@ -206,7 +204,7 @@ Namespace MYOB.AccountRight.SDK.Services.Inventory
 
     Public Class ItemService
         Inherits RecordService(Of Item)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Inventory/Item")
         End Sub
     End Class
@@ -217,14 +215,14 @@ Namespace MYOB.AccountRight.SDK.Services.Sale
 
     Public Class ItemInvoiceService
         Inherits RecordService(Of ItemInvoice)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Sale/Invoice/Item")
         End Sub
     End Class
 
     Public Class ServiceInvoiceService
         Inherits RecordService(Of ServiceInvoice)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Sale/Invoice/Service")
         End Sub
     End Class
@@ -232,21 +230,21 @@ Namespace MYOB.AccountRight.SDK.Services.Sale
     ''' <summary>Reads an invoice of either layout by its UID.</summary>
     Public Class InvoiceService
         Inherits RecordService(Of Invoice)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Sale/Invoice")
         End Sub
     End Class
 
     Public Class CustomerPaymentService
         Inherits RecordService(Of CustomerPayment)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Sale/CustomerPayment")
         End Sub
     End Class
 
     Public Class CreditRefundService
         Inherits RecordService(Of CreditRefund)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Sale/CreditRefund")
         End Sub
     End Class
@@ -257,14 +255,14 @@ Namespace MYOB.AccountRight.SDK.Services.GeneralLedger
 
     Public Class AccountService
         Inherits RecordService(Of Account)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "GeneralLedger/Account")
         End Sub
     End Class
 
     Public Class TaxCodeService
         Inherits RecordService(Of TaxCode)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "GeneralLedger/TaxCode")
         End Sub
     End Class
@@ -276,7 +274,7 @@ Namespace MYOB.AccountRight.SDK.Services.Company
     ''' <summary>One record per file; its UID is the file's Id.</summary>
     Public Class AccountingPropertiesService
         Inherits RecordService(Of AccountingProperties)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Company/AccountingProperties")
         End Sub
     End Class
@@ -284,7 +282,7 @@ Namespace MYOB.AccountRight.SDK.Services.Company
     ''' <summary>One record per file, read from the route itself.</summary>
     Public Class CompanyPreferencesService
         Inherits RecordService(Of CompanyPreferences)
-        Public Sub New(configuration As IApiConfiguration, webFactory As IWebRequestFactory, keyService As OAuthKeyService)
+        Public Sub New(configuration As IApiConfiguration, webFactory As Object, keyService As OAuthKeyService)
             MyBase.New(configuration, webFactory, keyService, "Company/Preferences")
         End Sub
 

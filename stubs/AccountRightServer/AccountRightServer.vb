@@ -168,6 +168,8 @@ Public Class AccountRightServer
                 Return (200, _singles(route), Nothing)
             End If
 
+            Dim records = List(route)
+            Dim index = If(uid.HasValue, records.FindIndex(Function(r) UidOf(r) = uid.Value), -1)
             Select Case method
                 Case "GET"
                     If Not uid.HasValue Then Return (200, Page(route, query), Nothing)
@@ -177,31 +179,25 @@ Public Class AccountRightServer
                     If found Is Nothing Then Return NotFound(route, uid)
                     Return (200, found, Nothing)
 
-                Case "POST"
-                    If uid.HasValue Then Return (405, Message("POST goes to the route, not to a record."), Nothing)
-                    Dim record = JsonConvert.DeserializeObject(Of JObject)(body, JsonSettings)
-                    Dim refused = CheckReferences(record)
-                    If refused IsNot Nothing Then Return (400, refused, Nothing)
-                    record("UID") = Guid.NewGuid().ToString()
-                    record("URI") = RecordAddress(route, record)
-                    GiveRowIds(record)
-                    List(route).Add(record)
-                    Return (201, Nothing, record.Value(Of String)("URI"))
-
-                Case "PUT", "DELETE"
-                    Dim records = List(route)
-                    Dim index = If(uid.HasValue, records.FindIndex(Function(r) UidOf(r) = uid.Value), -1)
+                Case "DELETE"
                     If index < 0 Then Return NotFound(route, uid)
-                    If method = "DELETE" Then
-                        records.RemoveAt(index)
-                        Return (200, Nothing, Nothing)
-                    End If
+                    records.RemoveAt(index)
+                    Return (200, Nothing, Nothing)
+
+                Case "POST", "PUT"
+                    ' POST adds a record with a new UID; PUT replaces the record of its UID.
+                    If method = "POST" AndAlso uid.HasValue Then Return (405, Message("POST goes to the route, not to a record."), Nothing)
+                    If method = "PUT" AndAlso index < 0 Then Return NotFound(route, uid)
                     Dim record = JsonConvert.DeserializeObject(Of JObject)(body, JsonSettings)
                     Dim refused = CheckReferences(record)
                     If refused IsNot Nothing Then Return (400, refused, Nothing)
-                    record("UID") = uid.Value.ToString()
+                    record("UID") = If(uid, Guid.NewGuid()).ToString()
                     record("URI") = RecordAddress(route, record)
                     GiveRowIds(record)
+                    If index < 0 Then
+                        records.Add(record)
+                        Return (201, Nothing, record.Value(Of String)("URI"))
+                    End If
                     records(index) = record
                     Return (200, Nothing, Nothing)
             End Select

@@ -83,7 +83,7 @@ Namespace DevExpress.Xpo
 
         Public Function GetObjectByKey(type As Type, key As Object) As Object
             Dim cached As XPLiteObject = Nothing
-            If _objects.TryGetValue(type.FullName & "|" & key.ToString(), cached) Then Return cached
+            If _objects.TryGetValue(Identity(type, key), cached) Then Return cached
             Return Load(type, New OperandProperty(XPLiteObject.KeyProperty(type).Name) = key).FirstOrDefault()
         End Function
 
@@ -105,8 +105,12 @@ Namespace DevExpress.Xpo
             Return rows.Select(Function(row) Materialize(type, row)).ToList()
         End Function
 
+        Private Shared Function Identity(type As Type, key As Object) As String
+            Return type.FullName & "|" & key.ToString()
+        End Function
+
         Private Function Materialize(type As Type, row As Dictionary(Of String, Object)) As Object
-            Dim id = type.FullName & "|" & row(XPLiteObject.KeyProperty(type).Name).ToString()
+            Dim id = Identity(type, row(XPLiteObject.KeyProperty(type).Name))
             If _objects.ContainsKey(id) Then Return _objects(id)
             Dim obj As XPLiteObject = Activator.CreateInstance(type, Me)
             _objects(id) = obj
@@ -138,7 +142,7 @@ Namespace DevExpress.Xpo
                 If changed.Count = 0 Then Continue For
                 Dim parameters As New List(Of Object)
                 Dim assignments = changed.Select(Function(p)
-                                                     parameters.Add(ColumnValue(p.GetValue(obj)))
+                                                     parameters.Add(p.GetValue(obj))
                                                      Return $"`{p.Name}` = @p{parameters.Count - 1}"
                                                  End Function).ToList()
                 parameters.Add(obj.KeyValue())

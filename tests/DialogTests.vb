@@ -6,19 +6,24 @@ Imports TELRETOR
 Public Class DialogTests
 
     ''' <summary>Shows the dialog and waits until its grid lists the server's files or it cancels.</summary>
-    Private Shared Function OpenDialog(world As World, settings As MPSettings) As CompanyFilesView
+    Private Shared Function OpenDialog(settings As MPSettings) As CompanyFilesView
         MYOBAPI.mpSettings = settings
         Dim dialog As New CompanyFilesView(settings)
         ' As in the example: under Mono the handle is made before Load, so that Invoke works.
         Dim handle = dialog.Handle
         dialog.Show()
         Dim grid As GridControl = dialog.Controls("dgvCompanyFiles")
-        Dim waited = Stopwatch.StartNew()
-        While grid.DataSource Is Nothing AndAlso dialog.DialogResult = DialogResult.None AndAlso waited.Elapsed.TotalSeconds < 20
-            Application.DoEvents()
-        End While
+        WaitFor(Function() grid.DataSource IsNot Nothing OrElse dialog.DialogResult <> DialogResult.None)
         Return dialog
     End Function
+
+    ''' <summary>Pumps the window messages until done, 20 seconds at the most.</summary>
+    Private Shared Sub WaitFor(done As Func(Of Boolean))
+        Dim waited = Stopwatch.StartNew()
+        While Not done() AndAlso waited.Elapsed.TotalSeconds < 20
+            Application.DoEvents()
+        End While
+    End Sub
 
     ''' <summary>Selects the file at rowIndex and answers the login form with the username given.</summary>
     Private Shared Sub Choose(dialog As CompanyFilesView, rowIndex As Integer, username As String)
@@ -42,7 +47,7 @@ Public Class DialogTests
         Using world As New World
             Dim settings As New MPSettings With {.MYOBUri = world.Server.BaseAddress}
             settings.SaveSettings()
-            Dim dialog = OpenDialog(world, settings)
+            Dim dialog = OpenDialog(settings)
             Dim listed As CompanyFile() = CType(dialog.Controls("dgvCompanyFiles"), GridControl).DataSource
             Assert.Equal({"Practice", "Second Practice"}, listed.Select(Function(f) f.Name))
 
@@ -66,13 +71,12 @@ Public Class DialogTests
     Public Sub ADialogWhoseServerDoesNotAnswerShowsTheErrorAndCancels()
         Using world As New World
             world.Server.Stop()
-            Dim dialog = OpenDialog(world, New MPSettings With {.MYOBUri = world.Server.BaseAddress})
-            Dim waited = Stopwatch.StartNew()
+            Dim dialog = OpenDialog(New MPSettings With {.MYOBUri = world.Server.BaseAddress})
             Dim shown As Form = Nothing
-            While shown Is Nothing AndAlso waited.Elapsed.TotalSeconds < 20
-                Application.DoEvents()
-                shown = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f IsNot dialog)
-            End While
+            WaitFor(Function()
+                        shown = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f IsNot dialog)
+                        Return shown IsNot Nothing
+                    End Function)
             Assert.Equal(DialogResult.Cancel, dialog.DialogResult)
             Assert.NotNull(shown)
             shown.Invoke(New MethodInvoker(AddressOf shown.Close))

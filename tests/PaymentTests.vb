@@ -10,7 +10,7 @@ Public Class PaymentTests
         World.Exec("INSERT INTO GeneralLedgerPayment VALUES (@0, @1, @2, @3, 0)", Guid.NewGuid(), payment, paysFor, amount)
     End Sub
 
-    Private Shared Function Export(world As World) As String
+    Private Shared Function Export() As String
         Dim list = MYOBAPI.GetPayments("1-1110", #2026-12-1#, #2026-12-31#)
         Return MYOBAPI.ExportPayments(list.DefaultView, #2026-12-1#, #2026-12-31#)
     End Function
@@ -25,18 +25,18 @@ Public Class PaymentTests
             Dim row = MYOBAPI.GetPayments("1-1110", #2026-12-1#, #2026-12-31#).Rows(0)
             Assert.Equal({"201", "Invoice", "1-1110"}, {row("Payment ID No.").ToString(), row("TransactionType").ToString(), row("Deposit Account").ToString()})
 
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Dim invoice = world.Records("Sale/Invoice/Item").Single()
             Dim payment = world.Records("Sale/CustomerPayment").Single()
             Assert.Equal({"P-201", "99", "1-1110", "Cash", "C001"}, {payment("ReceiptNumber"), payment("AmountReceived"), payment("Account")("DisplayID"), payment("PaymentMethod"), payment("Customer")("DisplayID")}.Select(Function(v) v.ToString()))
             Assert.Equal({invoice("UID").ToString(), "I-101", "99"}, {payment("Invoices")(0)("UID").ToString(), payment("Invoices")(0)("Number").ToString(), payment("Invoices")(0)("AmountApplied").ToString()})
             Assert.Equal(payment("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger WHERE GLID = 201").ToString())
             Assert.Equal(payment("Invoices")(0)("RowID").ToString(), World.Scalar("SELECT GeneralLedgerPaymentMYOBRowID FROM GeneralLedgerPayment").ToString())
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Assert.Equal(payment("UID").ToString(), world.Records("Sale/CustomerPayment").Single()("UID").ToString())
 
             World.Exec("UPDATE GeneralLedgerPayment SET AmountPaid = 50")
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Dim again = world.Records("Sale/CustomerPayment").Single()
             Assert.Equal({"P-201", "50"}, {again("ReceiptNumber").ToString(), again("AmountReceived").ToString()})
             Assert.NotEqual(payment("UID").ToString(), again("UID").ToString())
@@ -52,7 +52,7 @@ Public Class PaymentTests
             Assert.True(world.Connect())
             Assert.Equal("Refund", MYOBAPI.GetPayments("1-1110", #2026-12-1#, #2026-12-31#).Rows(0)("TransactionType"))
 
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Dim invoice = world.Records("Sale/Invoice/Service").Single()
             Assert.Equal({"P-202", "-40", "1-1110", "FRE"}, {invoice("Number"), invoice("TotalAmount"), invoice("Lines")(0)("Account")("DisplayID"), invoice("Lines")(0)("TaxCode")("Code")}.Select(Function(v) v.ToString()))
             Dim refund = world.Records("Sale/CreditRefund").Single()
@@ -69,12 +69,12 @@ Public Class PaymentTests
             Assert.True(world.Connect())
             Assert.Equal("Payment", MYOBAPI.GetPayments("1-1110", #2026-12-1#, #2026-12-31#).Rows(0)("TransactionType"))
 
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Dim invoice = world.Records("Sale/Invoice/Service").Single()
             Assert.Equal({"P-203", "-80", "Credit service"}, {invoice("Number"), invoice("TotalAmount"), invoice("Lines")(0)("Description")}.Select(Function(v) v.ToString()))
             Assert.Equal(invoice("UID").ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger WHERE GLID = 203").ToString())
             Assert.True(world.Connect())
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Assert.Equal(invoice("UID").ToString(), world.Records("Sale/Invoice/Service").Single()("UID").ToString())
         End Using
     End Sub

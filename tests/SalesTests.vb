@@ -8,7 +8,7 @@ Public Class SalesTests
         World.Exec("INSERT INTO InvoicesItems VALUES (@0, @1, @2, 'CONSULT', 'Consultation', 2, 50, 5, 4.5, 9, 0)", Guid.NewGuid(), key, World.G(40))
     End Sub
 
-    Private Shared Function Export(world As World) As String
+    Private Shared Function Export() As String
         Return MYOBAPI.ExportItemSales(MYOBAPI.GetItemSales(#2026-6-1#, #2026-12-31#).DefaultView, #2026-6-1#, #2026-12-31#)
     End Function
 
@@ -17,7 +17,7 @@ Public Class SalesTests
         Using world As New World
             AddInvoice(World.G(100), 101, #2026-12-01 10:00#)
             Assert.True(world.Connect())
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
 
             Dim invoice = world.Records("Sale/Invoice/Item").Single()
             Assert.Equal({"I-101", "False", "90", "9", "99"}, {invoice("Number"), invoice("IsTaxInclusive"), invoice("Subtotal"), invoice("TotalTax"), invoice("TotalAmount")}.Select(Function(v) v.ToString()))
@@ -40,17 +40,17 @@ Public Class SalesTests
         Using world As New World
             AddInvoice(World.G(100), 101, #2026-12-01 10:00#)
             Assert.True(world.Connect())
-            Export(world)
+            Export()
             World.Exec("UPDATE GeneralLedger SET InvoiceGrandTotal = 121 WHERE GLID = 101")
             World.Exec("UPDATE InvoicesItems SET InvoiceItemSellPrice = 60, ItemGSTAmount = 5.5")
 
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Dim invoice = world.Records("Sale/Invoice/Item").Single()
             Assert.Equal("110", invoice("Subtotal").ToString())
             Assert.Equal(invoice("Lines")(0)("RowID").ToString(), World.Scalar("SELECT InvoiceItemMYOBRowID FROM InvoicesItems").ToString())
 
             World.Exec("UPDATE GeneralLedger SET InvoiceStatus = 5")
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Assert.Empty(world.Records("Sale/Invoice/Item"))
             Assert.Equal(Guid.Empty.ToString(), World.Scalar("SELECT MYOBGUID FROM GeneralLedger").ToString())
             Assert.Contains("The invoice has been deleted in MYOB", World.Scalar("SELECT GLHistory FROM GeneralLedger"))
@@ -65,7 +65,7 @@ Public Class SalesTests
             AddInvoice(World.G(102), 103, #2026-12-01#, status:=6)
             Assert.True(world.Connect())
             Assert.Equal(3, MYOBAPI.GetItemSales(#2026-6-1#, #2026-12-31#).Rows.Count)
-            Assert.Equal("", Export(world))
+            Assert.Equal("", Export())
             Assert.Empty(world.Records("Sale/Invoice/Item"))
             Assert.Empty(world.Notes)
         End Using

@@ -92,13 +92,7 @@ Public Class World
 
     ''' <summary>Runs SQL on the test database; @0, @1... are the values given.</summary>
     Public Shared Sub Exec(sql As String, ParamArray values As Object())
-        Using connection As New MySqlConnection(Database), command As New MySqlCommand(sql, connection)
-            connection.Open()
-            For i As Integer = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@" & i, values(i))
-            Next
-            command.ExecuteNonQuery()
-        End Using
+        Scalar(sql, values)
     End Sub
 
     Public Shared Function Scalar(sql As String, ParamArray values As Object()) As Object

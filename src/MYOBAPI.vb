@@ -888,7 +888,7 @@ Public Class MYOBAPI
                     End If
                 End If
             Else
-                recordError &= recordError.Trim & Environment.NewLine
+                recordError = recordError.Trim & Environment.NewLine
             End If
         Catch ex As ApiValidationException
             Dim sb As New System.Text.StringBuilder("")

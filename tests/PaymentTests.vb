@@ -44,6 +44,18 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
+    Public Sub APaymentOfAnInvoiceBeforeTheLockDateReportsItOnceAndIsNotSent()
+        Using world As New World
+            SalesTests.AddInvoice(World.G(100), 101, #2026-07-15#)
+            AddPayment(World.G(200), 201, 99)
+            Apply(World.G(200), World.G(100), 99)
+            Assert.True(world.Connect())
+            Assert.Equal("Invoice No. 101 is not exist in MYOB.", Export())
+            Assert.Empty(world.Records("Sale/CustomerPayment"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ARefundBecomesANegativeServiceInvoiceWithACreditRefund()
         Using world As New World
             World.Exec("INSERT INTO GeneralLedger VALUES (@0, 301, 3, '2026-12-02 08:00', @1, 40, 0, 1, 7, NULL, '', NULL)", World.G(300), World.G(10))

@@ -79,7 +79,7 @@ Public Class World
                 {"GeneralLedger/TaxCode", taxCodes.Select(Function(code) New With {.Code = code}).ToArray()},
                 {"Company/AccountingProperties", New With {.CurrentFinancialYear = 2027, .LastMonthFinancialYear = 6}},
                 {"Company/Preferences", New With {.System = New With {.LockPeriodPriorTo = lockedBefore, .TransactionsCannotBeChangedMustBeReversed = False}}},
-                {"Contact/EmployeePaymentDetails", {New With {.PaymentMethod = "Cheque"}}}}})
+                {"Contact/EmployeePaymentDetails", {New With {.PaymentMethod = "Cash"}, New With {.PaymentMethod = "Cheque"}}}}})
     End Function
 
     Private Shared Function FreePort() As Integer

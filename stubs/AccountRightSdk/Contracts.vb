@@ -59,7 +59,9 @@ Namespace MYOB.AccountRight.SDK.Contracts.Version2.Contact
     End Enum
 
     Public Enum PaymentMethod
+        Cash
         Cheque
+        Electronic
     End Enum
 
     Public Class Customer

@@ -20,5 +20,5 @@ fi
 mariadb -e "CREATE USER IF NOT EXISTS 'backend'@'localhost' IDENTIFIED BY 'backend';
             GRANT ALL PRIVILEGES ON \`backend%\`.* TO 'backend'@'localhost';"
 dotnet build Backend.slnx -v q -nologo
-xvfb-run -a dotnet test Backend.slnx --no-build -nologo 2>&1 | tee /tmp/backend-test.log
+xvfb-run -a --server-args="-screen 0 1280x1024x24 -noreset" dotnet test Backend.slnx --no-build -nologo 2>&1 | tee /tmp/backend-test.log
 sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+).*/\2 passed, \1 failed/p' /tmp/backend-test.log

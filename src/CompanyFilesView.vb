@@ -12,6 +12,9 @@ Public Class CompanyFilesView
 
     Public Delegate Sub SetDataSourceCallback(companyFiles As CompanyFile())
 
+    ' One listener for every time the dialog is opened.
+    Private Shared ReadOnly ConsoleListener As New TextWriterTraceListener(Console.Out)
+
     Public Sub New(MPS As myPractice.MPPresenter.MPSettings)
 
         ' This call is required by the designer.
@@ -23,7 +26,7 @@ Public Class CompanyFilesView
 
     Private Sub CompanyFilesView_Load(sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Try
-            Trace.Listeners.Add(New TextWriterTraceListener(Console.Out))
+            If Not Trace.Listeners.Contains(ConsoleListener) Then Trace.Listeners.Add(ConsoleListener)
             Trace.AutoFlush = True
 
             ' As this an example, we are creating disposable service clients. 
@@ -48,14 +51,14 @@ Public Class CompanyFilesView
 
     Private Sub OnError(uri As Uri, ex As Exception)
         ' Marks the dialog as cancelled before the error is shown.
-        DialogResult = DialogResult.Cancel
+        Invoke(New MethodInvoker(Sub() DialogResult = DialogResult.Cancel))
         MessageBox.Show(ex.Message)
     End Sub
 
     Private Sub SetDataSource(companyFiles As CompanyFile())
         ' Hides files older than 2013.3 (a file at 2013.2 is dropped, 2014.1 kept) and the two
         ' demo files.
-        Dim displayThese = companyFiles.Where(Function(x) New Version(x.ProductVersion) >= New Version(CStr(2013.3)) AndAlso x.Name <> "Clearwater Pty Ltd" AndAlso x.Name <> "Clearwater Ltd").ToArray()
+        Dim displayThese = companyFiles.Where(Function(x) New Version(x.ProductVersion) >= New Version("2013.3") AndAlso x.Name <> "Clearwater Pty Ltd" AndAlso x.Name <> "Clearwater Ltd").ToArray()
         If dgvCompanyFiles.DataSource Is Nothing Then
             dgvCompanyFiles.DataSource = displayThese
         Else
@@ -86,6 +89,7 @@ Public Class CompanyFilesView
 
             Dim lf As New LoginForm
             lf.ShowDialog(Me)
+            lf.Dispose()
 
             ' An empty username leaves the dialog open and the settings unchanged.
             If lf.Username.Length > 0 Then

@@ -47,7 +47,11 @@ Public Class DialogTests
         Using world As New World
             Dim settings As New MPSettings With {.MYOBUri = world.Server.BaseAddress}
             settings.SaveSettings()
+            ' Under a culture with a decimal comma, as under any other.
+            Dim culture = Globalization.CultureInfo.CurrentCulture
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
             Dim dialog = OpenDialog(settings)
+            Globalization.CultureInfo.CurrentCulture = culture
             Dim listed As CompanyFile() = CType(dialog.Controls("dgvCompanyFiles"), GridControl).DataSource
             Assert.Equal({"Practice", "Second Practice"}, listed.Select(Function(f) f.Name))
 

@@ -399,7 +399,7 @@ Public Class MYOBAPI
             ' "I-<GLID>" number, then on the bare GLID, and in both cases on the client's stored
             ' UID. A client that has never been exported has no UID, so nothing matches and a new
             ' invoice is built.
-            myobInvoice = _myobItemInvoices.FirstOrDefault(Function(r) r.Number.ToString = "I-" & mpGeneralLedger.GLID.ToString() AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
+            myobInvoice = _myobItemInvoices.FirstOrDefault(Function(r) r.Number.ToString = Left("I-" & mpGeneralLedger.GLID.ToString(), 8) AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
             If myobInvoice Is Nothing Then myobInvoice = _myobItemInvoices.FirstOrDefault(Function(r) r.Number.ToString = mpGeneralLedger.GLID.ToString() AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
         End If
 
@@ -410,8 +410,9 @@ Public Class MYOBAPI
             If myobInvoice IsNot Nothing Then
                 mpGeneralLedger.MYOBGUID = myobInvoice.UID
                 ' Accounting line i is paired with InvoicesItems(i) by position, so both lists
-                ' must keep the same order for the stored RowIDs to be correct.
-                For i As Integer = 0 To myobInvoice.Lines.Count - 1
+                ' must keep the same order for the stored RowIDs to be correct; a line removed
+                ' locally leaves the extra accounting lines unpaired until the invoice is rebuilt.
+                For i As Integer = 0 To Math.Min(myobInvoice.Lines.Count, mpGeneralLedger.InvoicesItems.Count) - 1
                     If mpGeneralLedger.InvoicesItems(i).InvoiceItemMYOBRowID <> myobInvoice.Lines(i).RowID Then
                         mpGeneralLedger.InvoicesItems(i).InvoiceItemMYOBRowID = myobInvoice.Lines(i).RowID
                     End If
@@ -561,7 +562,7 @@ Public Class MYOBAPI
                         _myobItemInvoices.Remove(myobInvoice)
                         ' Also drop any cached entry matched by number and client, so a later
                         ' lookup in this run cannot find the deleted invoice.
-                        _myobItemInvoices.Remove(_myobItemInvoices.FirstOrDefault(Function(r) r.Number.ToString = "I-" & mpGeneralLedger.GLID.ToString() AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID))
+                        _myobItemInvoices.Remove(_myobItemInvoices.FirstOrDefault(Function(r) r.Number.ToString = Left("I-" & mpGeneralLedger.GLID.ToString(), 8) AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID))
                         mpGeneralLedger.MYOBGUID = Guid.Empty
                         myobInvoice = Nothing
                         mpGeneralLedger.GLHistory = TransactionHistoryFormatter.TransactionEdited(mpGeneralLedger.GLHistory, AppLoggedInUser.UserFirstLastName, mpGeneralLedger.GLAmount.ToString, "The invoice has been deleted in MYOB")
@@ -759,7 +760,7 @@ Public Class MYOBAPI
 
             If MyobCustomerPayment Is Nothing Then
                 mpGeneralLedger.MYOBGUID = Guid.Empty
-                MyobCustomerPayment = _myobCustomerPayments.FirstOrDefault(Function(r) r.ReceiptNumber.ToString = "P-" & mpGeneralLedger.GLID.ToString() AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
+                MyobCustomerPayment = _myobCustomerPayments.FirstOrDefault(Function(r) r.ReceiptNumber.ToString = Left("P-" & mpGeneralLedger.GLID.ToString(), 8) AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
                 If MyobCustomerPayment Is Nothing Then MyobCustomerPayment = _myobCustomerPayments.FirstOrDefault(Function(r) r.ReceiptNumber.ToString = mpGeneralLedger.GLID.ToString() AndAlso r.Customer.UID = mpGeneralLedger.Client.MYOBGUID)
             End If
 
@@ -778,7 +779,7 @@ Public Class MYOBAPI
                 For i As Integer = 0 To MyobCustomerPayment.Invoices.Count - 1
                     If mpGeneralLedger.GeneralLedgerInvoices(i).GLPaymentForGLGUID.GLTransactionTypeID = 2 AndAlso _
                                 mpGeneralLedger.GeneralLedgerInvoices(i).GeneralLedgerPaymentMYOBRowID <> MyobCustomerPayment.Invoices(i).RowID Then
-                        If MyobCustomerPayment.Invoices(i).Number <> "I-" & mpGeneralLedger.GeneralLedgerInvoices(i).GLPaymentForGLGUID.GLID.ToString Then
+                        If MyobCustomerPayment.Invoices(i).Number = Left("I-" & mpGeneralLedger.GeneralLedgerInvoices(i).GLPaymentForGLGUID.GLID.ToString, 8) Then
                             mpGeneralLedger.GeneralLedgerInvoices(i).GeneralLedgerPaymentMYOBRowID = MyobCustomerPayment.Invoices(i).RowID
                         End If
                     End If
@@ -794,11 +795,11 @@ Public Class MYOBAPI
                 End If
             End If
 
+            Dim oldPaymentUID As Guid = Guid.Empty
             If MyobCustomerPayment IsNot Nothing Then
                 If oldExportPayment Then
-                    ' Deletion treats warnings as errors, so a warning stops it and is reported
-                    ' through the ApiValidationException handler.
-                    _customerPaymentService.Delete(_companyFile, MyobCustomerPayment.UID, _credentials, ErrorLevel.WarningsAsErrors)
+                    ' The old payment is deleted below, only once its replacement is ready to send.
+                    oldPaymentUID = MyobCustomerPayment.UID
                     MyobCustomerPayment = Nothing
                 End If
             End If
@@ -862,17 +863,21 @@ Public Class MYOBAPI
             Next
 
             If recordError.Trim = "" Then
+                ' Deletion treats warnings as errors, so a warning stops it and is reported
+                ' through the ApiValidationException handler.
+                If oldExportPayment Then _customerPaymentService.Delete(_companyFile, oldPaymentUID, _credentials, ErrorLevel.WarningsAsErrors)
                 If MyobCustomerPayment.UID = Guid.Empty Then
                     Dim paymentMYOBId As String = _customerPaymentService.Insert(_companyFile, MyobCustomerPayment, _credentials, ErrorLevel.IgnoreWarnings)
                     If paymentMYOBId IsNot Nothing Then
                         mpGeneralLedger.MYOBGUID = New Guid(paymentMYOBId.Substring(paymentMYOBId.LastIndexOf("/") + 1))
                         ' Fetch the payment again to get the RowIDs the file assigned. They are
-                        ' paired by position with GeneralLedgerInvoices.
+                        ' paired by position with the allocations that became lines.
                         MyobCustomerPayment = _customerPaymentService.[Get](_companyFile, mpGeneralLedger.MYOBGUID, credentials:=_credentials)
+                        Dim paidInvoices = mpGeneralLedger.GeneralLedgerInvoices.Where(Function(r) r.GLPaymentForGLGUID.InvoiceStatus <> 5 AndAlso r.GLPaymentForGLGUID.InvoiceStatus <> 6 AndAlso r.GLPaymentForGLGUID.GLTransactionTypeID = 2).ToList()
 
                         For i As Integer = 0 To MyobCustomerPayment.Invoices.Count - 1
-                            If mpGeneralLedger.GeneralLedgerInvoices(i).GeneralLedgerPaymentMYOBRowID <> MyobCustomerPayment.Invoices(i).RowID Then
-                                mpGeneralLedger.GeneralLedgerInvoices(i).GeneralLedgerPaymentMYOBRowID = MyobCustomerPayment.Invoices(i).RowID
+                            If paidInvoices(i).GeneralLedgerPaymentMYOBRowID <> MyobCustomerPayment.Invoices(i).RowID Then
+                                paidInvoices(i).GeneralLedgerPaymentMYOBRowID = MyobCustomerPayment.Invoices(i).RowID
                             End If
                         Next
 
@@ -897,7 +902,7 @@ Public Class MYOBAPI
             Next
             recordError &= sb.ToString.Trim & Environment.NewLine
         Catch ex As ApiCommunicationException
-            Dim AdditionalDetails As String = ""
+            Dim AdditionalDetails As String = ex.Message & Environment.NewLine
             If ex.InnerException IsNot Nothing Then AdditionalDetails = ex.InnerException.Message & Environment.NewLine
             recordError &= AdditionalDetails & Environment.NewLine
         Catch ex As Exception
@@ -921,7 +926,7 @@ Public Class MYOBAPI
             If _myobServiceInvoices Is Nothing Then LoadMYOBServiceInvoices()
 
             Dim serviceInvoice As ServiceInvoice = Nothing
-            serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = "P-" & mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
+            serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = Left("P-" & mpPayment.GLID.ToString(), 8) AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
             If serviceInvoice Is Nothing Then serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
 
             Dim totalServiceAmount As Decimal = 0
@@ -1022,7 +1027,7 @@ Public Class MYOBAPI
                         mpRefund.MYOBGUID = Guid.Empty
                         ' Credit refunds are matched like invoices: stored UID first, then
                         ' "R-<GLID>", then the bare GLID, always for the same client.
-                        creditRefund = _myobCreditRefunds.FirstOrDefault(Function(r) r.Number.ToString() = "R-" & mpRefund.GLID.ToString() AndAlso r.Customer.UID = mpRefund.Client.MYOBGUID)
+                        creditRefund = _myobCreditRefunds.FirstOrDefault(Function(r) r.Number.ToString() = Left("R-" & mpRefund.GLID.ToString(), 8) AndAlso r.Customer.UID = mpRefund.Client.MYOBGUID)
                         If creditRefund Is Nothing Then creditRefund = _myobCreditRefunds.FirstOrDefault(Function(r) r.Number.ToString() = mpRefund.GLID.ToString() AndAlso r.Customer.UID = mpRefund.Client.MYOBGUID)
                     End If
 
@@ -1051,7 +1056,7 @@ Public Class MYOBAPI
                         creditRefund.Amount = Math.Round(mpRefund.GLAmount, 2)
 
                         With creditRefund
-                            .Memo = $"{creditRefund.Customer.Name}:  Credit From {creditRefund.Invoice.Number}"
+                            .Memo = $"{creditRefund.Customer?.Name}:  Credit From {creditRefund.Invoice?.Number}"
                         End With
 
                         ' Link errors are checked only after the memo is built and before the
@@ -1075,8 +1080,7 @@ Public Class MYOBAPI
                 errors &= "Payment#" & mpPayment.GLID.ToString & " : " & $"{err.AdditionalDetails}: {err.Message}" & Environment.NewLine
             Next
         Catch ex As ApiCommunicationException
-            ' A communication failure with no inner exception adds nothing to errors.
-            If ex.InnerException IsNot Nothing Then errors &= "Payment#" & mpPayment.GLID.ToString & " : " & ex.InnerException.Message & Environment.NewLine
+            errors &= "Payment#" & mpPayment.GLID.ToString & " : " & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message) & Environment.NewLine
         Catch ex As Exception
             errors &= "Payment#" & mpPayment.GLID.ToString & " : " & ex.Message & Environment.NewLine
         End Try
@@ -1105,14 +1109,14 @@ Public Class MYOBAPI
                     Catch e As ApiCommunicationException
                         If (e.StatusCode = HttpStatusCode.NotFound) Then
                             mpPayment.MYOBGUID = Guid.Empty
-                            serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = "P-" & mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
+                            serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = Left("P-" & mpPayment.GLID.ToString(), 8) AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
                             If serviceInvoice Is Nothing Then serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
                         Else
                             Throw e
                         End If
                     End Try
                 Else
-                    serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = "P-" & mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
+                    serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = Left("P-" & mpPayment.GLID.ToString(), 8) AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
                     If serviceInvoice Is Nothing Then serviceInvoice = _myobServiceInvoices.FirstOrDefault(Function(r) r.Number.ToString = mpPayment.GLID.ToString() AndAlso r.Customer.UID = mpPayment.Client.MYOBGUID)
                 End If
             End If
@@ -1168,7 +1172,7 @@ Public Class MYOBAPI
                 errors &= "Payment#" & mpPayment.GLID.ToString & " : " & $"{err.AdditionalDetails}: {err.Message}" & Environment.NewLine
             Next
         Catch ex As ApiCommunicationException
-            If ex.InnerException IsNot Nothing Then errors &= "Payment#" & mpPayment.GLID.ToString & " : " & ex.InnerException.Message & Environment.NewLine
+            errors &= "Payment#" & mpPayment.GLID.ToString & " : " & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message) & Environment.NewLine
         Catch ex As Exception
             errors &= "Payment#" & mpPayment.GLID.ToString & " : " & ex.Message & Environment.NewLine
         End Try
@@ -1273,14 +1277,14 @@ Public Class MYOBAPI
         ' session are not seen.
         If _xpcGSTCodes Is Nothing Then _xpcGSTCodes = New XPCollection(Of GSTCode)(New UnitOfWork(XpoDefault.DataLayer))
         Dim bilGSTCode As GSTCode = _xpcGSTCodes.FirstOrDefault(Function(r) r.GSTCodeGUID = GSTID)
-        Dim myobTaxCode As TaxCode = MYOBTaxcodes.Items.FirstOrDefault(Function(r) r.Code = bilGSTCode.GSTCode_)
+        Dim myobTaxCode As TaxCode = MYOBTaxcodes.Items.FirstOrDefault(Function(r) r.Code = bilGSTCode?.GSTCode_)
         Dim myobTaxCodeLink As TaxCodeLink = Nothing
 
         If myobTaxCode IsNot Nothing Then
             myobTaxCodeLink = New TaxCodeLink() With {.UID = myobTaxCode.UID,
                                                       .URI = myobTaxCode.URI, .Code = myobTaxCode.Code}
         Else
-            errors &= $"GST Code: {bilGSTCode.GSTCode_} does not exist In MYOB, Check and edit the GST Code to match with MYOB Tax Codes.{Environment.NewLine}"
+            errors &= $"GST Code: {bilGSTCode?.GSTCode_} does not exist In MYOB, Check and edit the GST Code to match with MYOB Tax Codes.{Environment.NewLine}"
         End If
         Return myobTaxCodeLink
     End Function
@@ -1431,13 +1435,13 @@ Public Class MYOBAPI
             For Each err As [Error] In ex.Errors
                 sb.AppendLine($"{err.AdditionalDetails}: {err.Message}")
             Next
-            recordError &= "Client " & mpClient.FriendlyClientID & ": " & sb.ToString.Trim & Environment.NewLine
+            recordError &= "Client " & cardID.Trim & ": " & sb.ToString.Trim & Environment.NewLine
         Catch ex As ApiCommunicationException
             Dim AdditionalDetails As String = ""
             If ex.InnerException IsNot Nothing Then AdditionalDetails = ex.InnerException.Message & Environment.NewLine
-            recordError &= "Client " & mpClient.FriendlyClientID & ": " & AdditionalDetails & Environment.NewLine
+            recordError &= "Client " & cardID.Trim & ": " & AdditionalDetails & Environment.NewLine
         Catch ex As Exception
-            recordError &= "Client " & mpClient.FriendlyClientID & ": " & ex.Message & Environment.NewLine
+            recordError &= "Client " & cardID.Trim & ": " & ex.Message & Environment.NewLine
         End Try
 
         Return myobCustomerLink
@@ -1749,7 +1753,7 @@ Public Class MYOBAPI
             myobInvoiceLink = New InvoiceLink() With {.Number = invoice.Number}
             myobInvoiceLink.UID = invoice.UID
         Else
-            errors = $"Invoice No: {0} does not exist In MYOB, export Invoice first.{Environment.NewLine}"
+            errors &= $"Invoice No: {invoiceMYOBId} does not exist In MYOB, export Invoice first.{Environment.NewLine}"
         End If
 
         Return myobInvoiceLink
@@ -1778,6 +1782,7 @@ Public Class MYOBAPI
         _myobCreditRefunds = Nothing
         _myobEmpPaymentDetails = Nothing
         _customerService = Nothing
+        _employeeService = Nothing
         _itemInvoiceService = Nothing
         _serviceInvoiceService = Nothing
         _creditRefundService = Nothing

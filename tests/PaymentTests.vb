@@ -40,6 +40,12 @@ Public Class PaymentTests
             Dim again = world.Records("Sale/CustomerPayment").Single()
             Assert.Equal({"P-201", "50"}, {again("ReceiptNumber").ToString(), again("AmountReceived").ToString()})
             Assert.NotEqual(payment("UID").ToString(), again("UID").ToString())
+
+            ' A changed payment whose new invoice can't be sent keeps the one already in the file.
+            SalesTests.AddInvoice(World.G(101), 102, #2026-07-15#)
+            Apply(World.G(200), World.G(101), 20)
+            Assert.Equal("Invoice No. 102 is not exist in MYOB.", Export())
+            Assert.Equal(again("UID").ToString(), world.Records("Sale/CustomerPayment").Single()("UID").ToString())
         End Using
     End Sub
 

@@ -40,8 +40,13 @@ Public Class SalesTests
     Public Sub AChangedTotalIsSentAgainAndStatusFiveDeletesTheInvoice()
         Using world As New World
             AddInvoice(World.G(100), 101, #2026-12-01 10:00#)
+            World.Exec("INSERT INTO InvoicesItems VALUES (@0, @1, @2, 'NURSE', 'Nurse visit', 1, 20, 0, 0, 0, 0)", Guid.NewGuid(), World.G(100), World.G(41))
+            World.Exec("UPDATE GeneralLedger SET InvoiceGrandTotal = 119 WHERE GLID = 101")
             Assert.True(world.Connect())
-            Export()
+            Assert.Equal("", Export())
+            Assert.Equal(2, world.Records("Sale/Invoice/Item").Single()("Lines").Count())
+            ' The nurse's line is removed.
+            World.Exec("DELETE FROM InvoicesItems WHERE ItemGUID = @0", World.G(41))
             World.Exec("UPDATE GeneralLedger SET InvoiceGrandTotal = 121 WHERE GLID = 101")
             World.Exec("UPDATE InvoicesItems SET InvoiceItemSellPrice = 60, ItemGSTAmount = 5.5")
 

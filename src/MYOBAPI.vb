@@ -820,6 +820,8 @@ Public Class MYOBAPI
 
             Dim linesArray As ArrayList = New ArrayList()
             Dim line As CustomerPaymentLine = Nothing
+            ' The allocations that became lines, in the order of the lines.
+            Dim paidInvoices As New List(Of GeneralLedgerPayment)
             For Each mpPayment In mpGeneralLedger.GeneralLedgerInvoices
                 ' Each paid invoice is exported or matched first through GetMYOBItemInvoice.
                 ' Invoices with status 5 or 6, and allocations to anything other than an invoice,
@@ -848,6 +850,7 @@ Public Class MYOBAPI
                                 }
 
                             linesArray.Add(line)
+                            paidInvoices.Add(mpPayment)
                         End If
                     End If
                 End If
@@ -873,7 +876,6 @@ Public Class MYOBAPI
                         ' Fetch the payment again to get the RowIDs the file assigned. They are
                         ' paired by position with the allocations that became lines.
                         MyobCustomerPayment = _customerPaymentService.[Get](_companyFile, mpGeneralLedger.MYOBGUID, credentials:=_credentials)
-                        Dim paidInvoices = mpGeneralLedger.GeneralLedgerInvoices.Where(Function(r) r.GLPaymentForGLGUID.InvoiceStatus <> 5 AndAlso r.GLPaymentForGLGUID.InvoiceStatus <> 6 AndAlso r.GLPaymentForGLGUID.GLTransactionTypeID = 2).ToList()
 
                         For i As Integer = 0 To MyobCustomerPayment.Invoices.Count - 1
                             If paidInvoices(i).GeneralLedgerPaymentMYOBRowID <> MyobCustomerPayment.Invoices(i).RowID Then

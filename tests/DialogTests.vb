@@ -78,7 +78,11 @@ Public Class DialogTests
             Dim dialog = OpenDialog(New MPSettings With {.MYOBUri = world.Server.BaseAddress})
             Dim shown As Form = Nothing
             WaitFor(Function()
-                        shown = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f IsNot dialog)
+                        Try
+                            shown = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f IsNot dialog)
+                        Catch changed As InvalidOperationException
+                            ' The error's thread added its message box while the list was read: read it again.
+                        End Try
                         Return shown IsNot Nothing
                     End Function)
             Assert.Equal(DialogResult.Cancel, dialog.DialogResult)

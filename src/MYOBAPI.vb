@@ -1315,15 +1315,15 @@ Public Class MYOBAPI
 
         ' Always called with updateItem False, so an existing customer is linked without being
         ' updated. A missing one is still inserted.
-        Dim mpCustomer As Customer = GetMYOBCustomer(CardID.Trim, False, errors, notificationMsg)
+        Dim myobCustomer As Customer = GetMYOBCustomer(CardID.Trim, False, errors, notificationMsg)
         Dim bilCustomerLink As CustomerLink = Nothing
 
-        If mpCustomer IsNot Nothing Then
+        If myobCustomer IsNot Nothing Then
             bilCustomerLink = New CustomerLink()
-            bilCustomerLink.DisplayID = mpCustomer.DisplayID
+            bilCustomerLink.DisplayID = myobCustomer.DisplayID
             ' The link name is "Last, First" cut to 50 characters.
-            bilCustomerLink.Name = Left(mpCustomer.LastName & ", " & mpCustomer.FirstName, 50)
-            bilCustomerLink.UID = mpCustomer.UID
+            bilCustomerLink.Name = Left(myobCustomer.LastName & ", " & myobCustomer.FirstName, 50)
+            bilCustomerLink.UID = myobCustomer.UID
         Else
             errors &= $"Customer ({CardID} does not exist In MYOB, export Customers first.{Environment.NewLine}"
         End If
@@ -1333,7 +1333,7 @@ Public Class MYOBAPI
 
     Public Shared Function GetMYOBCustomer(ByVal cardID As String, ByVal updateItem As Boolean, Optional ByRef recordError As String = "", Optional ByVal notificationMsg As String = "") As Customer
         Dim mpClient As Client = Nothing
-        Dim myobCustomerLink As Customer = Nothing
+        Dim myobCustomer As Customer = Nothing
 
         Try
             If _myobCustomers Is Nothing Then LoadMYOBCustomers()
@@ -1347,17 +1347,17 @@ Public Class MYOBAPI
             If mpClient Is Nothing Then Return Nothing
             ' Customers are matched first by the stored UID in the cached list, then by DisplayID.
             ' A UID that no longer matches is cleared.
-            If mpClient.MYOBGUID <> Guid.Empty Then myobCustomerLink = _myobCustomers.FirstOrDefault(Function(r) r.UID.ToString = mpClient.MYOBGUID.ToString)
-            If myobCustomerLink Is Nothing Then
+            If mpClient.MYOBGUID <> Guid.Empty Then myobCustomer = _myobCustomers.FirstOrDefault(Function(r) r.UID.ToString = mpClient.MYOBGUID.ToString)
+            If myobCustomer Is Nothing Then
                 mpClient.MYOBGUID = Guid.Empty
                 ' DisplayID holds at most 15 characters, so matching uses the first 15 of the card
                 ' ID. Two card IDs that share those 15 characters match the same customer.
-                myobCustomerLink = _myobCustomers.FirstOrDefault(Function(r) r.DisplayID = Left(mpClient.FriendlyClientID.Trim, 15))
+                myobCustomer = _myobCustomers.FirstOrDefault(Function(r) r.DisplayID = Left(mpClient.FriendlyClientID.Trim, 15))
             End If
 
-            If myobCustomerLink IsNot Nothing Then
-                If mpClient.MYOBGUID = Guid.Empty Or mpClient.MYOBGUID.ToString <> myobCustomerLink.UID.ToString Then
-                    mpClient.MYOBGUID = myobCustomerLink.UID
+            If myobCustomer IsNot Nothing Then
+                If mpClient.MYOBGUID = Guid.Empty Or mpClient.MYOBGUID.ToString <> myobCustomer.UID.ToString Then
+                    mpClient.MYOBGUID = myobCustomer.UID
                     mpClient.FriendlyClientID = mpClient.FriendlyClientID.Trim
                     Uow.CommitChanges()
                 End If
@@ -1365,7 +1365,7 @@ Public Class MYOBAPI
 
             ' When only a link is wanted, an existing customer is returned as it is and local
             ' changes are not sent.
-            If updateItem = False AndAlso myobCustomerLink IsNot Nothing Then Return myobCustomerLink
+            If updateItem = False AndAlso myobCustomer IsNot Nothing Then Return myobCustomer
 
             If notificationMsg <> "" Then
                 notificationMsg &= Environment.NewLine & "Exporting the Client: " & mpClient.FriendlyClientID
@@ -1374,59 +1374,59 @@ Public Class MYOBAPI
             End If
             MYOBNotificationDelegate.Invoke(notificationMsg)
 
-            If myobCustomerLink Is Nothing Then
+            If myobCustomer Is Nothing Then
                 ' New customers get three blank addresses, item layout, printed invoices, base
                 ' price level and the "GST" code for sales and freight.
-                myobCustomerLink = New Customer With {.IsIndividual = True, .UID = Guid.Empty}
+                myobCustomer = New Customer With {.IsIndividual = True, .UID = Guid.Empty}
                 addresses(0) = New Address()
                 addresses(1) = New Address()
                 addresses(2) = New Address()
-                myobCustomerLink.Addresses = addresses
-                myobCustomerLink.SellingDetails = New CustomerSellingDetails With {.SaleLayout = InvoiceLayoutType.Item, .InvoiceDelivery = DocumentAction.Print,
+                myobCustomer.Addresses = addresses
+                myobCustomer.SellingDetails = New CustomerSellingDetails With {.SaleLayout = InvoiceLayoutType.Item, .InvoiceDelivery = DocumentAction.Print,
                                                                                   .ItemPriceLevel = "Base Selling Price",
                                                                                   .TaxCode = GetMYOBTaxCodeLink("GST", recordError), .FreightTaxCode = GetMYOBTaxCodeLink("GST", recordError)}
             End If
 
             ' The name fields are cut to 30 characters (last name) and 20 (first name), and
             ' DisplayID to 15, before sending.
-            myobCustomerLink.LastName = Left(mpClient.LastName, 30)
-            myobCustomerLink.FirstName = Left(mpClient.FirstName, 20)
-            myobCustomerLink.DisplayId = Left(mpClient.FriendlyClientID, 15)
+            myobCustomer.LastName = Left(mpClient.LastName, 30)
+            myobCustomer.FirstName = Left(mpClient.FirstName, 20)
+            myobCustomer.DisplayId = Left(mpClient.FriendlyClientID, 15)
 
             ' Up to three local addresses fill slots 0 to 2 in order. Email n goes on address n.
             ' All phone numbers go on the first address.
             Dim z As Integer = 0
             For Each mpAdd As myPractice.Data.Address In mpClient.Addresses
                 If z < 3 Then
-                    myobCustomerLink.Addresses(z).Street = mpClient.Addresses.Object(z).AddressLine1
-                    If Not String.IsNullOrEmpty(mpClient.Addresses.Object(z).AddressLine2) Then myobCustomerLink.Addresses(z).Street &= " " & mpClient.Addresses.Object(z).AddressLine2.Trim
-                    myobCustomerLink.Addresses(z).City = mpClient.Addresses.Object(z).Postcode.Suburb
-                    myobCustomerLink.Addresses(z).PostCode = mpClient.Addresses.Object(z).Postcode.Postcode_
-                    myobCustomerLink.Addresses(z).State = mpClient.Addresses.Object(z).Postcode.StateRegion.StateRegion
-                    If mpClient.Emails.Count > z Then myobCustomerLink.Addresses(z).Email = mpClient.Emails.Object(z).EmailAddress
+                    myobCustomer.Addresses(z).Street = mpClient.Addresses.Object(z).AddressLine1
+                    If Not String.IsNullOrEmpty(mpClient.Addresses.Object(z).AddressLine2) Then myobCustomer.Addresses(z).Street &= " " & mpClient.Addresses.Object(z).AddressLine2.Trim
+                    myobCustomer.Addresses(z).City = mpClient.Addresses.Object(z).Postcode.Suburb
+                    myobCustomer.Addresses(z).PostCode = mpClient.Addresses.Object(z).Postcode.Postcode_
+                    myobCustomer.Addresses(z).State = mpClient.Addresses.Object(z).Postcode.StateRegion.StateRegion
+                    If mpClient.Emails.Count > z Then myobCustomer.Addresses(z).Email = mpClient.Emails.Object(z).EmailAddress
                     z += 1
                 End If
             Next
-            If mpClient.Phones.Count > 0 Then myobCustomerLink.Addresses(0).Phone1 = mpClient.Phones.Object(0).PhoneNo
-            If mpClient.Phones.Count > 1 Then myobCustomerLink.Addresses(0).Phone2 = mpClient.Phones.Object(1).PhoneNo
-            If mpClient.Phones.Count > 2 Then myobCustomerLink.Addresses(0).Phone3 = mpClient.Phones.Object(2).PhoneNo
+            If mpClient.Phones.Count > 0 Then myobCustomer.Addresses(0).Phone1 = mpClient.Phones.Object(0).PhoneNo
+            If mpClient.Phones.Count > 1 Then myobCustomer.Addresses(0).Phone2 = mpClient.Phones.Object(1).PhoneNo
+            If mpClient.Phones.Count > 2 Then myobCustomer.Addresses(0).Phone3 = mpClient.Phones.Object(2).PhoneNo
 
             ' Any text already in recordError stops the insert or update, including text passed in
             ' by the caller. The message is then prefixed with the client's card ID.
             If recordError.Trim = "" Then
-                If myobCustomerLink.UID = Guid.Empty Then
-                    Dim cardIDMyobId As String = _customerService.Insert(_companyFile, myobCustomerLink, _credentials, ErrorLevel.IgnoreWarnings)
+                If myobCustomer.UID = Guid.Empty Then
+                    Dim cardIDMyobId As String = _customerService.Insert(_companyFile, myobCustomer, _credentials, ErrorLevel.IgnoreWarnings)
                     If cardIDMyobId IsNot Nothing Then
                         mpClient.MYOBGUID = New Guid(cardIDMyobId.Substring(cardIDMyobId.LastIndexOf("/") + 1))
-                        myobCustomerLink.UID = mpClient.MYOBGUID
+                        myobCustomer.UID = mpClient.MYOBGUID
                         Uow.CommitChanges()
-                        _myobCustomers.Add(myobCustomerLink)
+                        _myobCustomers.Add(myobCustomer)
                         ' Reload the client collection after an insert, so later lookups see the
                         ' saved UID and the trimmed card ID.
                         _xpcClients = New XPCollection(Of Client)(Uow, (Client.Fields.ClientEntryTypeID = 1) Or (Client.Fields.ClientEntryTypeID = 3))
                     End If
                 Else
-                    _customerService.Update(_companyFile, myobCustomerLink, _credentials, ErrorLevel.IgnoreWarnings)
+                    _customerService.Update(_companyFile, myobCustomer, _credentials, ErrorLevel.IgnoreWarnings)
                 End If
             Else
                 recordError = "Client " & mpClient.FriendlyClientID & ": " & recordError.Trim
@@ -1446,7 +1446,7 @@ Public Class MYOBAPI
             recordError &= "Client " & cardID.Trim & ": " & ex.Message & Environment.NewLine
         End Try
 
-        Return myobCustomerLink
+        Return myobCustomer
     End Function
 
     Public Shared Sub LoadMYOBCustomers()

@@ -93,10 +93,6 @@ Public Class CompanyFilesView
 
             ' An empty username leaves the dialog open and the settings unchanged.
             If lf.Username.Length > 0 Then
-                Dim creds As CompanyFileCredentials
-
-                creds = New CompanyFileCredentials(lf.Username, lf.Password)
-
                 mpSettings.MYOBFileID = companyFile.Id.ToString
                 mpSettings.MYOBFileName = companyFile.Name 'Save Company file name
                 mpSettings.MYOBUsername = lf.Username

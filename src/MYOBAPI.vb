@@ -54,7 +54,7 @@ Public Class MYOBAPI
     Private Shared _itemService As ItemService
     Private Shared _customerPaymentService As CustomerPaymentService
     Private Shared _pageSize As Integer = 1000
-    Private Shared _currentPage As Object = 1
+    Private Shared _currentPage As Integer = 1
     Private Shared _xpcClients As XPCollection(Of Client)
     Private Shared _xpcItems As XPCollection(Of Items)
     Private Shared _xpcUsers As XPCollection(Of Users)
